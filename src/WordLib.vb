@@ -284,6 +284,7 @@ Public Class WordLib
             End If
 
             DokumentName = Globals.DivFnkt.ExtractFilename(DokumentName)
+            Globals.Words.Add(Me, DokumentName)
             WordWatch.Filename = DokumentName
 
             If Excel_Dokument Then
@@ -434,6 +435,7 @@ Public Class WordLib
 
             Errormessage = "139"
         End If
+        RaiseEvent OfficeFinished()
     End Sub
 
     ''' <summary>
@@ -729,6 +731,8 @@ Public Class WordLib
             End Try
         Else
             Try
+                DokumenTtyp.iDokumenttypnr = Dokumenttypnr
+                DokumenTtyp.SelectOne()
                 If DokumenTtyp.bEmail_versand.Value Then
                     Dim sDef_Excel As String
                     sDef_Excel = Globals.DivFnkt.XML_Param("Excel_2")
