@@ -645,6 +645,7 @@ Public Class WordLib
 
                     ' The error is shown and then thrown again, so the rows after the failing one
                     ' are not restored.
+                    scom.Connection.Close()
                     Throw New Exception("Restore Coldindex::" + scom.CommandText + "::Error occured." + ex.Message, ex)
                 Finally
 
