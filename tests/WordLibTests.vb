@@ -57,7 +57,7 @@ Public Class WordLibTests
 
     ''' <summary>
     ''' Opens document id as the host does; the user writes the file, which ends up the given
-    ''' seconds newer than when Excel opened it, then closes the workbook (Ctrl+W).
+    ''' seconds newer than when Excel opened it, then closes the workbook window.
     ''' </summary>
     Private Sub Edit(ByVal id As String, ByVal seconds As Double, Optional ByVal whileOpen As Action(Of WordLib) = Nothing)
         Dim w As New WordLib With {.DokumentID = id, .Dokumenttypnr = 1}
