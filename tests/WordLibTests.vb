@@ -139,7 +139,7 @@ Public Class WordLibTests
         Assert.Equal("original|false", Dokument("D6"))
     End Sub
 
-    Private Function Restore(ByVal id As String, ByVal rows As Integer, Optional ByVal createDoc As Boolean = False, Optional ByVal failAt As Integer = 0) As WordLib
+    Private Sub Restore(ByVal id As String, ByVal rows As Integer, Optional ByVal createDoc As Boolean = False, Optional ByVal failAt As Integer = 0)
         Dim w As New WordLib With {.DokumentID = id, .CreateDoc = createDoc, .save_historystatus = 10 * Val(id.Substring(1)) + 1}
         w.Save_Dokumentwerte = New DataTable
         For Each c In {"dokumentid", "dokumentinfonr", "inhalt", "mutiert_am", "mutierer", "aktiv"}
@@ -150,8 +150,7 @@ Public Class WordLibTests
         Next
         w.Restore_Datasets()
         Pump(Function() False, 1)
-        Return w
-    End Function
+    End Sub
 
     Private Function State(ByVal id As String) As String
         Return Sql("SELECT string_agg(dokumentinfonr || ':' || inhalt || ':' || mutiert_am || ':' || mutierer || ':' || aktiv, ' ' ORDER BY dokumentinfonr) FROM dbo.dokumentwerte WHERE dokumentid = :'id'", id) & " | " &
