@@ -246,6 +246,7 @@ Public Class WordLib
         With dm
             If Not .Get_From_DB(dokumentid, fname, "") Then
                 MsgBox("Dokument kann nicht geladen werden.", MsgBoxStyle.Exclamation)
+                objExcel.Quit()
                 dm = Nothing
                 Exit Sub
             End If
@@ -532,12 +533,15 @@ Public Class WordLib
         Dim dd As New edokadb.clsDokument
         dd.cpMainConnectionProvider = Globals.conn
         Globals.conn.OpenConnection()
-        dd.sDokumentid = DokumentID
-        dd.SelectOne()
-        dd.daMutiertam = Now
-        dd.Update()
-        dd.Dispose()
-        Globals.conn.CloseConnection(True)
+        Try
+            dd.sDokumentid = DokumentID
+            dd.SelectOne()
+            dd.daMutiertam = Now
+            dd.Update()
+        Finally
+            dd.Dispose()
+            Globals.conn.CloseConnection(True)
+        End Try
         Errormessage = "156"
 
     End Function
@@ -646,6 +650,7 @@ Public Class WordLib
                     ' The error is shown and then thrown again, so the rows after the failing one
                     ' are not restored.
                     scom.Connection.Close()
+                    scom.Dispose()
                     Throw New Exception("Restore Coldindex::" + scom.CommandText + "::Error occured." + ex.Message, ex)
                 Finally
 
@@ -699,6 +704,7 @@ Public Class WordLib
         Try
             StartExcel()
             Disable_Enable_MenuFunctions_Excel(True)
+            objExcel.Quit()
             objExcel = Nothing
 
         Catch ex As Exception
