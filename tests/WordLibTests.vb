@@ -80,14 +80,14 @@ Public Class WordLibTests
     End Sub
 
     <Fact>
-    Public Sub Job1_ChangedSpreadsheetIsSavedAndLockedWhileOpen()
+    Public Sub OpenExcel_ChangedSpreadsheetIsSavedAndLockedWhileOpen()
         Edit("D1", 3.1, Sub(w) Assert.True(Installed("Edoka_1")))
         Assert.Equal("changed|true", Dokument("D1"))
         Assert.Equal({"Das Dokument wurde erfolgreich gespeichert."}, Messages)
     End Sub
 
     <Fact>
-    Public Sub Job2_UnchangedSpreadsheetIsDiscarded()
+    Public Sub OpenExcel_UnchangedSpreadsheetIsDiscarded()
         Edit("D2", 2.9)
         Assert.Equal("original|false", Dokument("D2"))
         Assert.Equal({"Das Dokument wurde nicht gespeichert."}, Messages)
@@ -100,7 +100,7 @@ Public Class WordLibTests
     End Sub
 
     <Fact>
-    Public Sub Job3_UnknownDocumentOpensNothing()
+    Public Sub OpenExcel_UnknownDocumentOpensNothing()
         Dim tmp = Path.Combine(Path.GetTempPath(), "unknown.xlsx")
         Call New WordLib().Open_Excel(tmp, "unknown")
         Pump(Function() False, 1)
@@ -111,7 +111,7 @@ Public Class WordLibTests
     End Sub
 
     <Fact>
-    Public Sub Job4_SaveDocTempStoresTheFileAndDeletesIt()
+    Public Sub SaveDocTemp_StoresTheFileAndDeletesIt()
         Dim tmp = Path.GetTempFileName()
         File.WriteAllText(tmp, "saved")
         Dim w As New WordLib With {.DokumentID = "D4"}
@@ -121,7 +121,7 @@ Public Class WordLibTests
     End Sub
 
     <Fact>
-    Public Sub Job5_SaveDataStoresRestoreDataDiscards()
+    Public Sub SaveData_StoresAndRestoreDataDiscards()
         Dim w As New WordLib With {.DokumentID = "D5", .Dokumentfilename = Path.GetTempFileName()}
         File.WriteAllText(w.Dokumentfilename, "saved")
         w.Save_Data()
@@ -134,7 +134,7 @@ Public Class WordLibTests
     End Sub
 
     <Fact>
-    Public Sub Job6_FileWatcherForgetsEarlierWrites()
+    Public Sub FileWatcher_ForgetsEarlierWrites()
         Edit("D6", 10, Sub(w) w.FileWatcher())
         Assert.Equal("original|false", Dokument("D6"))
     End Sub
@@ -158,7 +158,7 @@ Public Class WordLibTests
     End Function
 
     <Fact>
-    Public Sub Job7_RestoreDatasetsWritesSavedValuesAndHistoryBack()
+    Public Sub RestoreDatasets_WritesSavedValuesAndHistoryBack()
         Restore("D7", 2)
         Assert.Equal("1:alt1:2019-05-01 00:00:00:7:0 2:alt2:2019-05-02 00:00:00:7:0 3:geaendert:2021-01-01 00:00:00:9:1 | 71", State("D7"))
     End Sub
@@ -189,7 +189,7 @@ Public Class WordLibTests
     End Function
 
     <Fact>
-    Public Sub Job8_OfficeFreigebenAndResetFunctionsUnlockExcel()
+    Public Sub OfficeFreigebenAndResetFunctions_UnlockExcel()
         Lock(1).Office_Freigeben()
         Assert.False(Installed("Edoka_1"))
         Lock(1).ResetFunctions_Excel()
@@ -197,7 +197,7 @@ Public Class WordLibTests
     End Sub
 
     <Fact>
-    Public Sub Job9_LockFollowsDocumentTypeAndSettings()
+    Public Sub DisableEnableMenuFunctions_LockFollowsDocumentTypeAndSettings()
         Dim w = Lock(2)
         Assert.True(Installed("Edoka_2"))
         Assert.False(Installed("Edoka_1"))
