@@ -299,15 +299,11 @@ Public Class WordLib
 
             Errormessage = "132"
             Word_Active = True
-            Try
-            Catch ex As Exception
-            End Try
             WordWatch.Start()
 
             Errormessage = "133"
             Try
-                Dim r As Integer
-                r = Win32API.FindWindow(Nothing, WordWatch.WindowName)
+                Win32API.FindWindow(Nothing, WordWatch.WindowName)
             Catch ex As Exception
 
             End Try
@@ -349,11 +345,7 @@ Public Class WordLib
             Dim lastchanges As Date
 
             lastchanges = File.GetLastWriteTime(Dokumentfilename)
-            Dim stmsg2, sTmp As String
             Dim diffs As Integer
-
-            sTmp = lastchanges.ToString
-            stmsg2 = Save_DateTime.ToString
 
             ' A change counts only when the file is more than 2 seconds newer than the baseline.
             ' Example: baseline 10:00:00 and last write 10:00:02 gives 2, so the copy is
