@@ -22,7 +22,7 @@ Public Class WordLib
 
     Private dokudata As New edokadb.clsMyDokumentDaten
     Private Dokumentdaten As DataTable
-    Private DokumenTtyp As New edokadb.clsDokumenttyp
+    Private Dokumenttyp As New edokadb.clsDokumenttyp
     Private Office_Vorlage As New edokadb.clsOffice_vorlage
 
     Private isactiv As Boolean
@@ -730,9 +730,9 @@ Public Class WordLib
             End Try
         Else
             Try
-                DokumenTtyp.iDokumenttypnr = Dokumenttypnr
-                DokumenTtyp.SelectOne()
-                If DokumenTtyp.bEmail_versand.Value Then
+                Dokumenttyp.iDokumenttypnr = Dokumenttypnr
+                Dokumenttyp.SelectOne()
+                If Dokumenttyp.bEmail_versand.Value Then
                     Dim sDef_Excel As String
                     sDef_Excel = Globals.DivFnkt.XML_Param("Excel_2")
 
@@ -792,7 +792,7 @@ Public Class WordLib
 
 
 
-        If DokumenTtyp.bEmail_versand.Value Then
+        If Dokumenttyp.bEmail_versand.Value Then
             For Each bm In objExcel.CommandBars.FindControls(, 30095)
                 bm.enabled = True
             Next
