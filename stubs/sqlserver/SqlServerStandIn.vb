@@ -37,19 +37,19 @@ Module SqlServerStandIn
             Dim reply As New BinaryWriter(New MemoryStream)
             Select Case header(0)
                 Case &H12
-                    reply.Write(Hex("00000b000601001100 01ff 100003e80000 02"))
+                    reply.Write(FromHex("00000b000601001100 01ff 100003e80000 02"))
                 Case &H10
-                    reply.Write(Hex("e308000705" & COLLATION & "00 e313000404"))
-                    reply.Write(U("8000"))
+                    reply.Write(FromHex("e308000705" & COLLATION & "00 e313000404"))
+                    reply.Write(Ucs2("8000"))
                     reply.Write(CByte(4))
-                    reply.Write(U("4096"))
-                    reply.Write(Hex("ad32000174000004 14"))
-                    reply.Write(U("Microsoft SQL Server"))
-                    reply.Write(Hex("100003e8" & DONE))
+                    reply.Write(Ucs2("4096"))
+                    reply.Write(FromHex("ad32000174000004 14"))
+                    reply.Write(Ucs2("Microsoft SQL Server"))
+                    reply.Write(FromHex("100003e8" & DONE))
                 Case &H3
                     Rpc(New BinaryReader(New MemoryStream(message.ToArray())), reply)
                 Case Else
-                    reply.Write(Hex(DONE))
+                    reply.Write(FromHex(DONE))
             End Select
             Send(stream, CType(reply.BaseStream, MemoryStream).ToArray())
         Loop
@@ -94,9 +94,9 @@ Module SqlServerStandIn
                     o.Write(CByte(&H81))
                     o.Write(CUShort(reader.FieldCount))
                     For i = 0 To reader.FieldCount - 1
-                        o.Write(Hex("00000000 0100" & TypeInfo(reader.GetFieldType(i))))
+                        o.Write(FromHex("00000000 0100" & TypeInfo(reader.GetFieldType(i))))
                         o.Write(CByte(reader.GetName(i).Length))
-                        o.Write(U(reader.GetName(i)))
+                        o.Write(Ucs2(reader.GetName(i)))
                     Next
                     For Each row In rows
                         o.Write(CByte(&HD1))
@@ -104,11 +104,11 @@ Module SqlServerStandIn
                             WriteValue(o, reader.GetFieldType(i), row(i))
                         Next
                     Next
-                    o.Write(Hex("ff1100c100"))
+                    o.Write(FromHex("ff1100c100"))
                     o.Write(CLng(rows.Count))
                 End If
             End Using
-            o.Write(Hex("7900000000"))
+            o.Write(FromHex("7900000000"))
         Catch ex As Exception
             failed = True
             o.Write(CByte(&HAA))
@@ -116,10 +116,10 @@ Module SqlServerStandIn
             o.Write(50000)
             o.Write(New Byte() {1, 16})
             o.Write(CUShort(ex.Message.Length))
-            o.Write(U(ex.Message))
+            o.Write(Ucs2(ex.Message))
             o.Write(New Byte() {0, 0, 1, 0, 0, 0})
         End Try
-        o.Write(Hex("fe" & If(failed, "02", "00") & "00e000"))
+        o.Write(FromHex("fe" & If(failed, "02", "00") & "00e000"))
         o.Write(0L)
     End Sub
 
@@ -174,7 +174,7 @@ Module SqlServerStandIn
         Dim data As Byte() = Nothing
         If IsDBNull(v) Then
         ElseIf t Is GetType(String) Then
-            data = U(v)
+            data = Ucs2(v)
         ElseIf t Is GetType(Byte()) Then
             data = v
         ElseIf t Is GetType(Boolean) Then
@@ -200,11 +200,11 @@ Module SqlServerStandIn
         End If
     End Sub
 
-    Private Function Hex(ByVal s As String) As Byte()
+    Private Function FromHex(ByVal s As String) As Byte()
         Return Convert.FromHexString(s.Replace(" ", ""))
     End Function
 
-    Private Function U(ByVal s As String) As Byte()
+    Private Function Ucs2(ByVal s As String) As Byte()
         Return Encoding.Unicode.GetBytes(s)
     End Function
 End Module
